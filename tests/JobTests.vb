@@ -28,21 +28,16 @@ Public Class JobTests
         End Using
     End Function
 
-    ' Starts the program in Dir with the line as one argument, answers each message box in turn with
-    ' its keys, and returns the boxes' texts once the program has ended.
+    ' Starts the program in Dir with the line as one argument, copies each message box's text as it
+    ' shows (the clipboard is emptied between boxes), answers it with its keys, and returns the texts.
     Function Run(line As String, ParamArray keys As String()) As List(Of String)
         Dim start As New ProcessStartInfo("mono", """" & GetType(Module1).Assembly.Location & """ """ & line & """") With {.WorkingDirectory = Dir, .UseShellExecute = False}
         start.EnvironmentVariables("MONO_IOMAP") = "all"
-        Dim texts As New List(Of String), box = ""
+        Dim texts As New List(Of String)
         Using p = Process.Start(start)
             For Each key In keys
-                For i = 1 To 100
-                    Thread.Sleep(200)
-                    Dim shown = Xdo("search --onlyvisible --name .")
-                    If shown <> "" AndAlso shown <> box Then box = shown : Exit For
-                Next
                 Dim text = ""
-                For i = 1 To 20
+                For i = 1 To 100
                     Thread.Sleep(200)
                     Xdo("key ctrl+c")
                     text = Clipboard.GetText()
