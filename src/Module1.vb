@@ -178,6 +178,9 @@ Module Module1
         FileOpen(1, NetPath & openname, OpenMode.Random, OpenAccess.Default, OpenShare.LockReadWrite, ln)
         endi = Val(Format(LOF(1) / ln, "0"))
         If typ = 1 Then FileGet(1, ledrec0, rcnum) '1 = returns       
+        ' Type 2 appends after the records counted under this open's lock, so a count taken by an
+        ' earlier open that another export has since outgrown, or that failed, overwrites nothing.
+        If typ = 2 Then rcnum = endi + 1 : ledrec0.recnum0 = rcnum.ToString
         If typ = 2 Then FilePut(1, ledrec0, rcnum) '2 = puts
         FileClose(1)
         Exit Sub

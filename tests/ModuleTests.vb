@@ -13,10 +13,14 @@ Public Class ModuleTests
         Assert.Equal(0, endi)
         ledrec0.nam0 = "ACME"
         loadone("a.led", endi, 11, 2, ledln)
-        ledrec0.nam0 = ""
+        ' A second export that counted before that write also asks for record 11; it goes in as 12.
+        ledrec0.nam0 = "BETA"
+        loadone("a.led", endi, 11, 2, ledln)
         loadone("a.led", endi, 11, 1, ledln)
         Assert.Equal("ACME", Trim(ledrec0.nam0))
-        Assert.Equal(2816, New FileInfo(Path.Combine(Dir, "a.led")).Length)
+        loadone("a.led", endi, 12, 1, ledln)
+        Assert.Equal("12", Trim(ledrec0.recnum0))
+        Assert.Equal(3072, New FileInfo(Path.Combine(Dir, "a.led")).Length)
     End Sub
 
     <Fact>
