@@ -212,7 +212,7 @@ note:
 
 note:
 
-        If Err.Number = 70 Or Err.Number = 75 Then              'don't allow deadlock
+        If Err.Number = 70 Then              'don't allow deadlock
             For ctr = 1 To 1000000
             Next
             Beep()

@@ -90,7 +90,7 @@ Public Class JobTests
     <Fact>
     Sub ReportsFileThatCannotBeOpened()
         Directory.CreateDirectory(Path.Combine(Dir, "03-2026.led"))
-        Process.Start(New ProcessStartInfo("ln", "-s missing/Util.fil Util.fil") With {.WorkingDirectory = Dir, .UseShellExecute = False}).WaitForExit()
+        Directory.CreateDirectory(Path.Combine(Dir, "Util.fil"))
         Dim texts = Run("6" & Entry.Substring(1), "Return", "Return", "Return")
         Assert.Contains("Util.fil Record could not be loaded", texts(0))
         Assert.Contains("03-2026.led Record could not be loaded", texts(2))
