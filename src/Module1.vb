@@ -206,7 +206,7 @@ note:
         FileOpen(1, openname, OpenMode.Random, OpenAccess.Default, OpenShare.LockReadWrite, ln)
         endi = Val(Format(LOF(1) / ln, "0"))
         ' Here type 2 reads the settings record, unlike loadone where type 2 writes.
-        If typ = 2 Then FileGet(1, Utilfile0, rcnum) '1 = returns       
+        If typ = 2 Then FileGet(1, Utilfile0, rcnum) '2 = returns       
         FileClose(1)
         Exit Sub
 
