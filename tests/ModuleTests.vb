@@ -1,6 +1,6 @@
-' The rules the jobs rest on, in-process; none of these paths reaches a message box.
+' Module1's file routines, in-process; none of these paths reaches a message box.
 Public Class ModuleTests
-    ReadOnly Dir As String = JobTests.TempDir()
+    ReadOnly Dir As String = ProgramTests.TempDir()
 
     <Fact>
     Sub LoadOneCountsWritesAndReadsRecords()
@@ -25,7 +25,7 @@ Public Class ModuleTests
 
     <Fact>
     Sub LoadNoPathReadsSettingsRecord()
-        JobTests.WriteUtil(Dir)
+        ProgramTests.WriteUtil(Dir)
         loadNoPath(Path.Combine(Dir, "Util.fil"), 0, 1, 2, utln)
         Assert.Equal("Company 3", Trim(Utilfile0.Bname30))
         Assert.Equal(Path.Combine(Dir, "co3"), Trim(Utilfile0.Bpath30))

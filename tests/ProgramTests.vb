@@ -1,5 +1,5 @@
-' The four jobs, each running the built LedExport.exe as its caller does and answering its message boxes.
-Public Class JobTests
+' Runs the built LedExport.exe as its caller does, answering its message boxes.
+Public Class ProgramTests
     Const Entry As String = "11000115032026      125.50     10.00      1001ACME SUPPLIES                 "
     ReadOnly Dir As String = TempDir()
 
@@ -13,7 +13,7 @@ Public Class JobTests
         For c = 1 To 5
             rec &= ("Company " & c).PadRight(25) & Path.Combine(dir, "co" & c).PadRight(100)
         Next
-        File.WriteAllText(Path.Combine(dir, "Util.fil"), rec.PadRight(704))
+        File.WriteAllText(Path.Combine(dir, "Util.fil"), rec.PadRight(utln))
     End Sub
 
     Function DataFolder(company As Integer) As String
